@@ -336,7 +336,7 @@ Module BattleNetPlayerParser
             For loop1 = 1 To PageCount
                 Try
                     LoadTimer = Now
-                    sWebRequest = WebRequest.Create("http://nios.kr" & URL_Prefix & loop1)
+                    sWebRequest = WebRequest.Create(My.Settings.LadderSite & URL_Prefix & loop1)
                     ' Timeout is in milliseconds, so 600000 is 10 minutes per page.
                     sWebRequest.Timeout = 600000
                     ' Clearing Proxy sends the request directly instead of through any system
@@ -565,7 +565,7 @@ Module BattleNetPlayerParser
                 Try
                     'gets the page data
                     'Creates a Stream reader so we can read the html line by line
-                    sWebRequest = WebRequest.Create("http://nios.kr" & URL_Prefix & loop1)
+                    sWebRequest = WebRequest.Create(My.Settings.LadderSite & URL_Prefix & loop1)
                     sWebRequest.Timeout = 600000
                     sWebRequest.Proxy = Nothing
                     sServerResult = sWebRequest.GetResponse
@@ -737,7 +737,7 @@ Module BattleNetPlayerParser
                     'gets the page data
                     'Creates a Stream reader so we can read the html line by line
                     LoadTimer = Now
-                    sWebRequest = WebRequest.Create("http://nios.kr" & URL_Prefix & loop1)
+                    sWebRequest = WebRequest.Create(My.Settings.LadderSite & URL_Prefix & loop1)
                     sWebRequest.Timeout = 600000
                     sWebRequest.Proxy = Nothing
                     sServerResult = sWebRequest.GetResponse

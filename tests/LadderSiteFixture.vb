@@ -1,0 +1,28 @@
+''' <summary>
+''' Points My.Settings at a ladder site and a fresh output folder.
+''' </summary>
+Module LadderSiteFixture
+
+    Function FreePort() As Integer
+        Dim probe As New Sockets.TcpListener(IPAddress.Loopback, 0)
+        probe.Start()
+        FreePort = CType(probe.LocalEndpoint, IPEndPoint).Port
+        probe.Stop()
+    End Function
+
+    Sub UseSite(site As String)
+        SC2RanksParser.My.Settings.LadderSite = site
+        ' OutputDir is joined with no separator, so it ends with one.
+        SC2RanksParser.My.Settings.OutputDir = Directory.CreateTempSubdirectory().FullName & Path.DirectorySeparatorChar
+    End Sub
+
+    ' The lines of an output file, each without its last field, the time of the run.
+    Function Rows(fileName As String) As String()
+        Dim lines() As String = File.ReadAllLines(SC2RanksParser.My.Settings.OutputDir & fileName)
+        For index = 0 To lines.Length - 1
+            lines(index) = Left(lines(index), InStrRev(lines(index), ",") - 1)
+        Next
+        Return lines
+    End Function
+
+End Module
