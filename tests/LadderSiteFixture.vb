@@ -1,5 +1,6 @@
 ''' <summary>
-''' Points My.Settings at a ladder site and a fresh output folder.
+''' Points My.Settings at a ladder site and a fresh output folder, and starts the stand-in ladder
+''' site on a free loopback port with a data file of the test's own.
 ''' </summary>
 Module LadderSiteFixture
 
@@ -15,6 +16,16 @@ Module LadderSiteFixture
         ' OutputDir is joined with no separator, so it ends with one.
         SC2RanksParser.My.Settings.OutputDir = Directory.CreateTempSubdirectory().FullName & Path.DirectorySeparatorChar
     End Sub
+
+    Function StartLadderSite(ParamArray dataLines() As String) As LadderSite.LadderServer
+        Dim dataFile As String = Path.GetTempFileName()
+        File.WriteAllLines(dataFile, dataLines)
+        Dim site As String = "http://127.0.0.1:" & FreePort()
+        Dim server As New LadderSite.LadderServer(site & "/", dataFile)
+        server.Start()
+        UseSite(site)
+        Return server
+    End Function
 
     ' The lines of an output file, each without its last field, the time of the run.
     Function Rows(fileName As String) As String()

@@ -23,4 +23,66 @@ Public Class ParserTests
         Assert.Empty(Rows("EU-4v4r-LastDitch.txt"))
     End Sub
 
+    <Fact>
+    Sub Team_Random_Ranked_files_each_row_by_its_league()
+        Dim server As LadderSite.LadderServer = StartLadderSite(
+            "kr,4v4r,,41,도윤,P,그랜드마스터,180,101,2300,2013-03-09,2013-06-02,,",
+            "kr,4v4r,,42,Hana,T,Gold,33,35,520,2013-03-30,2013-05-30,,",
+            "kr,4v4r,,43,Kiet,Z,Champion,9,22,110,2013-04-22,2013-05-18,,",
+            "kr,4v4r,,44,예준,R,브론즈,12,20,150,2013-04-20,2013-05-16,,")
+        Try
+            BattleNetPlayerParser.Team_Random_Ranked("kr", 3, "4v4r")
+        Finally
+            server.Stop()
+        End Try
+
+        Assert.Equal({"41,도윤,P,그랜드마스터,,180,101,2300,0,2013-03-09,2013-06-02"}, Rows("KR-4v4r - GrandmasterPlayerData.txt"))
+        Assert.Equal({"42,Hana,T,Gold,,33,35,520,0,2013-03-30,2013-05-30"}, Rows("KR-4v4r - GoldPlayerData.txt"))
+        Assert.Equal({"44,예준,R,브론즈,,12,20,150,0,2013-04-20,2013-05-16"}, Rows("KR-4v4r - BronzePlayerData.txt"))
+        Dim filed As Integer = 0
+        For Each league As String In LeagueNames
+            filed += Rows("KR-4v4r - " & league & "PlayerData.txt").Length
+        Next
+        Assert.Equal(3, filed)
+        Assert.Equal(4, Rows("KR-4v4r-LastDitch.txt").Length)
+        Assert.Contains("43,Kiet,Z,Champion,,9,22,110,0,2013-04-22,2013-05-18", Rows("KR-4v4r-LastDitch.txt"))
+        ' Four rows fill two pages, so only the third page is an error.
+        Assert.Single(File.ReadAllLines(SC2RanksParser.My.Settings.OutputDir & "KR-4v4r - ErrorLog.txt"), Function(errorLine) errorLine.StartsWith("Error on page: 3 "))
+    End Sub
+
+    <Fact>
+    Sub One_vs_One_Ranked_Ladder_reads_league_name_division_and_bonus_pool_from_the_profile()
+        Dim server As LadderSite.LadderServer = StartLadderSite(
+            "eu,1v1,,1,Alma,P,Grandmaster,210,150,2450,2013-03-12,2013-06-02,500,",
+            "eu,1v1,,2,Bruno,T,Master,120,98,1320,2013-03-14,2013-06-01,240,Lambda Tango",
+            "eu,1v1,,3,Carla,Z,Diamond,88,80,980,2013-03-20,2013-05-30,,Ardent Delta",
+            "eu,1v1,,4,Dario,R,,40,45,610,2013-04-02,2013-05-28,120,Ember Kilo")
+        Try
+            BattleNetPlayerParser.One_vs_One_Ranked_Ladder("eu", 2)
+        Finally
+            server.Stop()
+        End Try
+
+        Assert.Equal({"1,Alma,P,Grandmaster,Grandmaster,210,150,2450,500,2013-03-12,2013-06-02"}, Rows("EU-GrandmasterPlayerData.txt"))
+        Assert.Equal({"2,Bruno,T,Master,Lambda Tango,120,98,1320,240,2013-03-14,2013-06-01"}, Rows("EU-MastersPlayerData.txt"))
+        Assert.Equal({"3,Carla,Z,Diamond,Ardent Delta,88,80,980,0,2013-03-20,2013-05-30"}, Rows("EU-DiamondPlayerData.txt"))
+        ' Dario's profile answers 404: logged, and kept in LastDitch with what the ladder row gave.
+        Assert.Contains(File.ReadAllLines(SC2RanksParser.My.Settings.OutputDir & "EU-ErrorLog.txt"), Function(errorLine) errorLine.StartsWith("Error for Player: " & SC2RanksParser.My.Settings.LadderSite & "/profile/4/"))
+        Assert.Equal(4, Rows("EU-LastDitch.txt").Length)
+        Assert.Equal("4,,R,,,40,45,610,0,2013-04-02,2013-05-28", Rows("EU-LastDitch.txt")(3))
+    End Sub
+
+    <Fact>
+    Sub One_vs_One_Ranked_Ladder_reads_the_bonus_pool_at_its_kr_column()
+        Dim server As LadderSite.LadderServer = StartLadderSite(
+            "kr,1v1,,7,서연,Z,마스터,150,120,1450,2013-03-15,2013-06-01,310,Nova Sierra")
+        Try
+            BattleNetPlayerParser.One_vs_One_Ranked_Ladder("kr", 1)
+        Finally
+            server.Stop()
+        End Try
+
+        Assert.Equal({"7,서연,Z,마스터,Nova Sierra,150,120,1450,310,2013-03-15,2013-06-01"}, Rows("KR-MastersPlayerData.txt"))
+    End Sub
+
 End Class
