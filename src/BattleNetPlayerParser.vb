@@ -32,6 +32,13 @@ Module BattleNetPlayerParser
 
         Console.WriteLine("4v4r complete")
 
+        'Run the 4v4 Arranged Team parser for EU
+        Region = "eu"
+        PageCount = 50
+        TeamType = "4v4"
+        Team_Ranked_Ladder(Region, PageCount, TeamType)
+        Console.WriteLine("4v4 Team complete")
+
         'Run the 1v1 World Ranked parser for EU and all pages
         Region = "eu"
         ' This run is two passes. It first walks all ladder pages, then makes one profile request
@@ -700,6 +707,10 @@ Module BattleNetPlayerParser
             sOutput_Info.Close()
 
             Dim sLastDitchData2 As New StreamWriter(My.Settings.OutputDir & UCase(Region) & "-" & TeamType & "-LastDitch.txt")
+            For Each lastTeam As Team In teamList
+                sLastDitchData2.WriteLine(lastTeam.FullMetadata)
+            Next
+            sLastDitchData2.Close()
         End Try
 
     End Sub

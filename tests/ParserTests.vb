@@ -85,4 +85,50 @@ Public Class ParserTests
         Assert.Equal({"7,서연,Z,마스터,Nova Sierra,150,120,1450,310,2013-03-15,2013-06-01"}, Rows("KR-MastersPlayerData.txt"))
     End Sub
 
+    <Fact>
+    Sub Team_Ranked_Ladder_files_each_team_by_its_league_code()
+        Dim server As LadderSite.LadderServer = StartLadderSite(
+            "eu,2v2,1,61,Lotte,P,Grandmaster,95,40,2050,2013-03-13,2013-06-02,,",
+            "eu,2v2,1,62,Mats,T,Grandmaster,95,40,2050,2013-03-13,2013-06-02,,",
+            "eu,2v2,2,63,Pia,Z,Bronze,7,19,90,2013-04-25,2013-05-16,,",
+            "eu,2v2,2,64,Quinn,R,Bronze,7,19,90,2013-04-25,2013-05-16,,",
+            "eu,2v2,3,65,Rune,Z,Champion,5,5,50,2013-04-26,2013-05-17,,",
+            "eu,2v2,3,66,Saga,P,Champion,5,5,50,2013-04-26,2013-05-17,,")
+        Try
+            BattleNetPlayerParser.Team_Ranked_Ladder("eu", 1, "2v2")
+        Finally
+            server.Stop()
+        End Try
+
+        ' Members are written last member first.
+        Assert.Equal({"62,T,61,P,Grandmaster,95,40,2050,2013-03-13,2013-06-02"}, Rows("EU-2v2Team-GrandmasterPlayerData.txt"))
+        Assert.Equal({"64,R,63,Z,Bronze,7,19,90,2013-04-25,2013-05-16"}, Rows("EU-2v2Team-BronzePlayerData.txt"))
+        ' A team whose league code is none of 1 to 7 is in no league file, but LastDitch holds it.
+        Assert.Equal({"62,T,61,P,Grandmaster,95,40,2050,2013-03-13,2013-06-02",
+                      "64,R,63,Z,Bronze,7,19,90,2013-04-25,2013-05-16",
+                      "66,P,65,Z,,5,5,50,2013-04-26,2013-05-17"}, Rows("EU-2v2-LastDitch.txt"))
+    End Sub
+
+    <Fact>
+    Sub Main_runs_every_ladder()
+        Dim server As LadderSite.LadderServer = StartLadderSite(
+            "eu,4v4r,,31,Fenna,T,Master,70,52,1100,2013-03-18,2013-06-01,,",
+            "kr,4v4r,,41,도윤,P,다이아몬드,66,60,940,2013-03-16,2013-06-01,,",
+            "sea,4v4r,,51,Jaya,Z,Gold,30,28,500,2013-04-01,2013-05-30,,",
+            "eu,4v4,1,61,Lotte,P,Silver,18,25,290,2013-04-06,2013-05-26,,",
+            "eu,4v4,1,62,Mats,T,Silver,18,25,290,2013-04-06,2013-05-26,,",
+            "eu,1v1,,11,Bruno,T,Platinum,120,98,1320,2013-03-14,2013-06-01,240,Lambda Tango")
+        Try
+            BattleNetPlayerParser.Main()
+        Finally
+            server.Stop()
+        End Try
+
+        Assert.Equal({"31,Fenna,T,Master,,70,52,1100,0,2013-03-18,2013-06-01"}, Rows("EU-4v4r - MastersPlayerData.txt"))
+        Assert.Equal({"41,도윤,P,다이아몬드,,66,60,940,0,2013-03-16,2013-06-01"}, Rows("KR-4v4r - DiamondPlayerData.txt"))
+        Assert.Equal({"51,Jaya,Z,Gold,,30,28,500,0,2013-04-01,2013-05-30"}, Rows("SEA-4v4r - GoldPlayerData.txt"))
+        Assert.Equal({"62,T,61,P,Silver,18,25,290,2013-04-06,2013-05-26"}, Rows("EU-4v4Team-SilverPlayerData.txt"))
+        Assert.Equal({"11,Bruno,T,Platinum,Lambda Tango,120,98,1320,240,2013-03-14,2013-06-01"}, Rows("EU-PlatinumPlayerData.txt"))
+    End Sub
+
 End Class
