@@ -51,23 +51,22 @@ Public Class LadderServer
 
     ' Answers one request at a time, as the program makes them, until the listener is closed.
     Private Sub Serve()
-        Dim context As HttpListenerContext
         Do While Listener.IsListening
             Try
-                context = Listener.GetContext()
+                Dim context As HttpListenerContext = Listener.GetContext()
+                Dim page As String = Render(context.Request.Url)
+                If page Is Nothing Then
+                    context.Response.StatusCode = 404
+                Else
+                    Dim pageBytes() As Byte = Text.Encoding.UTF8.GetBytes(page)
+                    context.Response.ContentType = "text/html; charset=utf-8"
+                    context.Response.ContentLength64 = pageBytes.Length
+                    context.Response.OutputStream.Write(pageBytes, 0, pageBytes.Length)
+                End If
+                context.Response.Close()
             Catch ex As Exception
-                Exit Do
+                ' The listener was closed, or the program hung up once it had read what it needs.
             End Try
-
-            Dim page As String = Render(context.Request.Url)
-            If page Is Nothing Then
-                context.Response.StatusCode = 404
-            Else
-                Dim pageBytes() As Byte = Text.Encoding.UTF8.GetBytes(page)
-                context.Response.ContentType = "text/html; charset=utf-8"
-                context.Response.OutputStream.Write(pageBytes, 0, pageBytes.Length)
-            End If
-            context.Response.Close()
         Loop
     End Sub
 
