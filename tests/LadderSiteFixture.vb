@@ -1,6 +1,6 @@
 ''' <summary>
-''' Points My.Settings at a ladder site and a fresh output folder, and starts the stand-in ladder
-''' site on a free loopback port with a data file of the test's own.
+''' Points My.Settings at a ladder site and a fresh output folder, and runs jobs against the
+''' stand-in ladder site on a free loopback port with a data file of the test's own.
 ''' </summary>
 Module LadderSiteFixture
 
@@ -17,15 +17,20 @@ Module LadderSiteFixture
         SC2RanksParser.My.Settings.OutputDir = Directory.CreateTempSubdirectory().FullName & Path.DirectorySeparatorChar
     End Sub
 
-    Function StartLadderSite(ParamArray dataLines() As String) As LadderSite.LadderServer
+    ' Runs a job against the stand-in, started with these data lines, and stops it after.
+    Sub RunOnLadderSite(job As Action, ParamArray dataLines() As String)
         Dim dataFile As String = Path.GetTempFileName()
         File.WriteAllLines(dataFile, dataLines)
         Dim site As String = "http://127.0.0.1:" & FreePort()
         Dim server As New LadderSite.LadderServer(site & "/", dataFile)
         server.Start()
         UseSite(site)
-        Return server
-    End Function
+        Try
+            job()
+        Finally
+            server.Stop()
+        End Try
+    End Sub
 
     ' The lines of an output file, each without its last field, the time of the run.
     Function Rows(fileName As String) As String()
