@@ -22,7 +22,7 @@ End Module
 
 Public Class LadderServer
     ' Rows (teams on arranged-team ladders) on one ladder page.
-    Public Const RowsPerPage As Integer = 3
+    Private Const RowsPerPage As Integer = 3
 
     ' Team ladders show the league as a code, 1 Grandmaster down to 7 Bronze.
     Private Shared EnglishLeagues() As String = {"Grandmaster", "Master", "Diamond", "Platinum", "Gold", "Silver", "Bronze"}
