@@ -401,6 +401,7 @@ Module BattleNetPlayerParser
                     ' Only this page is lost. Players already added from it stay in PlayerList,
                     ' and the logged line is the last one read.
                     sOutput_Error.WriteLine("Error on page: " & loop1 & " for line: " & line & " ||| " & ex.Message)
+                    If sWebData IsNot Nothing Then sWebData.Close()
                 End Try
             Next
 
@@ -506,6 +507,7 @@ Module BattleNetPlayerParser
                     sWebData.Close()
                 Catch ex As Exception
                     sOutput_Error.WriteLine("Error on page: " & ladderPlayer.URL & " for line: " & line & " ||| " & ex.Message)
+                    If sWebData IsNot Nothing Then sWebData.Close()
                 End Try
 
             Next
@@ -656,6 +658,7 @@ Module BattleNetPlayerParser
                 Catch ex As Exception
                     Console.WriteLine("Error on page: " & loop1 & " for line: " & line & " ||| " & ex.Message)
                     sOutput_Error.WriteLine("Error on page: " & loop1 & " for line: " & line & " ||| " & ex.Message)
+                    If sWebData IsNot Nothing Then sWebData.Close()
 
                 End Try
                 ' Cleared each page so a failed page cannot reuse the previous request or
@@ -795,6 +798,7 @@ Module BattleNetPlayerParser
                     Console.WriteLine("Page: " & loop1 & "|PlayerList size: " & PlayerList.Count)
                 Catch ex As Exception
                     sOutput_Error.WriteLine("Error on page: " & loop1 & " for line: " & line & " ||| " & ex.Message)
+                    If sWebData IsNot Nothing Then sWebData.Close()
                 End Try
             Next
 

@@ -32,6 +32,14 @@ Module LadderSiteFixture
         End Try
     End Sub
 
+    ' The program's connections to the stand-in that it has not closed.
+    Function OpenConnections() As Integer
+        Dim port As Integer = New Uri(SC2RanksParser.My.Settings.LadderSite).Port
+        For Each connection As NetworkInformation.TcpConnectionInformation In NetworkInformation.IPGlobalProperties.GetIPGlobalProperties().GetActiveTcpConnections()
+            If connection.RemoteEndPoint.Port = port And connection.State = NetworkInformation.TcpState.Established Then OpenConnections += 1
+        Next
+    End Function
+
     ' The lines of an output file, each without its last field, the time of the run.
     Function Rows(fileName As String) As String()
         Dim lines() As String = File.ReadAllLines(SC2RanksParser.My.Settings.OutputDir & fileName)

@@ -92,6 +92,38 @@ Public Class ParserTests
     End Sub
 
     <Fact>
+    Sub Every_ladder_closes_a_page_that_fails_to_parse()
+        ' Words for wins in a page's first row fail the page before it has been read to its end.
+        Dim openAfterEachJob As New List(Of Integer)
+        RunOnLadderSite(Sub()
+                            BattleNetPlayerParser.Team_Random_Ranked("eu", 1, "4v4r")
+                            openAfterEachJob.Add(OpenConnections())
+                        End Sub,
+            "eu,4v4r,,31,Fenna,T,Master,seventy,52,1100,2013-03-18,2013-06-01,,",
+            "eu,4v4r,,32,Gustav,Z,Platinum,45,40,760,2013-03-25,2013-05-29,,",
+            "eu,4v4r,,33,Hanne,P,Silver,20,26,300,2013-04-08,2013-05-27,,")
+        RunOnLadderSite(Sub()
+                            BattleNetPlayerParser.One_vs_One_Ranked_Ladder("eu", 1)
+                            openAfterEachJob.Add(OpenConnections())
+                        End Sub,
+            "eu,1v1,,11,Bruno,T,Master,one hundred,98,1320,2013-03-14,2013-06-01,240,Lambda Tango",
+            "eu,1v1,,12,Carla,Z,Diamond,88,80,980,2013-03-20,2013-05-30,,Ardent Delta",
+            "eu,1v1,,13,Dario,R,Gold,40,45,610,2013-04-02,2013-05-28,120,Ember Kilo")
+        RunOnLadderSite(Sub()
+                            BattleNetPlayerParser.Team_Ranked_Ladder("eu", 1, "2v2")
+                            openAfterEachJob.Add(OpenConnections())
+                        End Sub,
+            "eu,2v2,1,61,Lotte,P,Silver,eighteen,25,290,2013-04-06,2013-05-26,,",
+            "eu,2v2,1,62,Mats,T,Silver,eighteen,25,290,2013-04-06,2013-05-26,,",
+            "eu,2v2,2,63,Pia,Z,Bronze,7,19,90,2013-04-25,2013-05-16,,",
+            "eu,2v2,2,64,Quinn,R,Bronze,7,19,90,2013-04-25,2013-05-16,,",
+            "eu,2v2,3,65,Tove,P,Gold,30,28,500,2013-04-01,2013-05-30,,",
+            "eu,2v2,3,66,Ulf,Z,Gold,30,28,500,2013-04-01,2013-05-30,,")
+
+        Assert.Equal({0, 0, 0}, openAfterEachJob)
+    End Sub
+
+    <Fact>
     Sub Main_runs_every_ladder()
         RunOnLadderSite(Sub() BattleNetPlayerParser.Main(),
             "eu,4v4r,,31,Fenna,T,Master,70,52,1100,2013-03-18,2013-06-01,,",
