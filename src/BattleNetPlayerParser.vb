@@ -417,6 +417,7 @@ Module BattleNetPlayerParser
                 Catch ex As Exception
                     sOutput_Error.WriteLine("Error for Player: " & ladderPlayer.URL & "|||" & ex.Message)
                     Console.WriteLine("Error for Player: " & ladderPlayer.URL)
+                    Continue For
                 End Try
                 Try
                     sWebData = New StreamReader(sServerResult.GetResponseStream)
