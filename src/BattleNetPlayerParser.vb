@@ -530,11 +530,11 @@ Module BattleNetPlayerParser
             sOutput_Info.Close()
             ' Runs even after a general error and writes every collected player, including those
             ' whose profile lookup failed.
-            Dim sLastDitchData2 As New StreamWriter(My.Settings.OutputDir & UCase(Region) & "-LastDitch.txt")
+            Dim sLastDitchData As New StreamWriter(My.Settings.OutputDir & UCase(Region) & "-LastDitch.txt")
             For Each lastPlayer As Player In PlayerList
-                sLastDitchData2.WriteLine(lastPlayer.FullMetadata)
+                sLastDitchData.WriteLine(lastPlayer.FullMetadata)
             Next
-            sLastDitchData2.Close()
+            sLastDitchData.Close()
         End Try
 
 
@@ -710,11 +710,11 @@ Module BattleNetPlayerParser
             sOutput_Error.Close()
             sOutput_Info.Close()
 
-            Dim sLastDitchData2 As New StreamWriter(My.Settings.OutputDir & UCase(Region) & "-" & TeamType & "-LastDitch.txt")
+            Dim sLastDitchData As New StreamWriter(My.Settings.OutputDir & UCase(Region) & "-" & TeamType & "-LastDitch.txt")
             For Each lastTeam As Team In teamList
-                sLastDitchData2.WriteLine(lastTeam.FullMetadata)
+                sLastDitchData.WriteLine(lastTeam.FullMetadata)
             Next
-            sLastDitchData2.Close()
+            sLastDitchData.Close()
         End Try
 
     End Sub
@@ -841,11 +841,11 @@ Module BattleNetPlayerParser
             sOutput_Grandmaster.Close()
             sOutput_Error.Close()
             sOutput_Info.Close()
-            Dim sLastDitchData2 As New StreamWriter(My.Settings.OutputDir & UCase(Region) & "-" & RandomTeamType & "-LastDitch.txt")
+            Dim sLastDitchData As New StreamWriter(My.Settings.OutputDir & UCase(Region) & "-" & RandomTeamType & "-LastDitch.txt")
             For Each lastPlayer As Player In PlayerList
-                sLastDitchData2.WriteLine(lastPlayer.FullMetadata)
+                sLastDitchData.WriteLine(lastPlayer.FullMetadata)
             Next
-            sLastDitchData2.Close()
+            sLastDitchData.Close()
         End Try
 
 
